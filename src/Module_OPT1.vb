@@ -234,7 +234,7 @@ Module Module_OPT1
 
             Dim Selected_rows As DataRow()
             If Form1.CheckBox_GrupujParagon.Checked = True Then
-                Selected_rows = _DataTable.Select("[ns1:NrKontrahenta] is null")
+                Selected_rows = _DataTable.Select("[#K1] is null")
             Else
                 Selected_rows = _DataTable.Select()
             End If
@@ -249,8 +249,8 @@ Module Module_OPT1
 
                 ' Empty amount cells count as 0. Other text goes through the same comma-separator
                 ' parsing as the invoice amounts.
-                pom_kwota_net += CDbl(IIf(CStr(xRow("_net_value") & "").ToString.Replace(".", ",").Trim = "", 0, CStr(xRow("_net_value") & "").ToString.Replace(".", ",").Trim))
-                pom_kwota_vat += CDbl(IIf(CStr(xRow("_vat_value") & "").ToString.Replace(".", ",").Trim = "", 0, CStr(xRow("_vat_value") & "").ToString.Replace(".", ",").Trim))
+                pom_kwota_net += CDbl(IIf(CStr(xRow("#K6") & "").ToString.Replace(".", ",").Trim = "", 0, CStr(xRow("#K6") & "").ToString.Replace(".", ",").Trim))
+                pom_kwota_vat += CDbl(IIf(CStr(xRow("#K7") & "").ToString.Replace(".", ",").Trim = "", 0, CStr(xRow("#K7") & "").ToString.Replace(".", ",").Trim)) - CDbl(IIf(CStr(xRow("#K6") & "").ToString.Replace(".", ",").Trim = "", 0, CStr(xRow("#K6") & "").ToString.Replace(".", ",").Trim))
 
             Next
 
@@ -269,17 +269,17 @@ Module Module_OPT1
                 ' Contractor, label, dates and rate all come from the first selected row only. The
                 ' selected rows are therefore assumed to share one month and one rate. With no
                 ' rows selected this throws, and the error is only logged.
-                _Knt = CType(Dodaj_KNT(Nothing, False, (Not Form1.pom_TYP_PLIKU = "CSV"), CStr(CType(Selected_rows(0), DataRow)("_K4") & "").ToString.Trim.Trim, "",
+                _Knt = CType(Dodaj_KNT(Nothing, False, (Not Form1.pom_TYP_PLIKU = "CSV"), "", "",
                     CStr(IIf(CStr(CType(Selected_rows(0), DataRow)("#K2") & "").ToString.Trim = "",
-                             CStr(CType(Selected_rows(0), DataRow)("_K8") & "").ToString(),
+                             "",
                              CStr(CType(Selected_rows(0), DataRow)("#K2") & "").ToString())),
-                      CStr(CType(Selected_rows(0), DataRow)(20) & "").ToString(),
-                      CStr(CType(Selected_rows(0), DataRow)(21) & "").ToString(),
-                        CStr(CType(Selected_rows(0), DataRow)(18) & "").ToString), Kontrahent)
+                      "",
+                      "",
+                        ""), Kontrahent)
                 ' Taking the start of the month, adding one month and subtracting one day gives
                 ' the month's last day. The label keeps only year and month, so any day yields its
                 ' own month.
-                _Knt.Nazwa1 = "Paragony z " & Format(CDate(Format(CDate(CType(Selected_rows(0), DataRow)(1)), "yyyy-MM-01")).AddMonths(1).AddDays(-1), "yyyy-MM")
+                _Knt.Nazwa1 = "Paragony z " & Format(CDate(Format(CDate(CType(Selected_rows(0), DataRow)("#K4")), "yyyy-MM-01")).AddMonths(1).AddDays(-1), "yyyy-MM")
                 _Knt.Nazwa2 = ""
                 _Knt.Nazwa3 = ""
                 _Knt.Adres2 = ""
@@ -288,23 +288,23 @@ Module Module_OPT1
 
                 VAT.NipE = _Knt.NipE
 
-                VAT.Dokument = "Paragony z " & Format(CDate(Format(CDate(CType(Selected_rows(0), DataRow)(1)), "yyyy-MM-01")).AddMonths(1).AddDays(-1), "yyyy-MM")
+                VAT.Dokument = "Paragony z " & Format(CDate(Format(CDate(CType(Selected_rows(0), DataRow)("#K4")), "yyyy-MM-01")).AddMonths(1).AddDays(-1), "yyyy-MM")
                 VAT.JPK_FA = 1 ' Faktura krajowa
                 VAT.Typ = 2 ' Sprzedaży
                 VAT.Rejestr = "SPRZEDAŻ"
                 ' Booking, operation and issue dates all fall on the last day of the month of the
-                ' first row's ns1:DataWystawienia.
-                VAT.DataZap = CDate(Format(CDate(Mid(CType(Selected_rows(0), DataRow)("ns1:DataWystawienia").ToString, 1, 10)), "yyyy-MM-01")).AddMonths(1).AddDays(-1)
-                VAT.DataOpe = CDate(Format(CDate(Mid(CType(Selected_rows(0), DataRow)("ns1:DataWystawienia").ToString, 1, 10)), "yyyy-MM-01")).AddMonths(1).AddDays(-1)
-                VAT.DataWys = CDate(Format(CDate(Mid(CType(Selected_rows(0), DataRow)("ns1:DataWystawienia").ToString, 1, 10)), "yyyy-MM-01")).AddMonths(1).AddDays(-1)
+                ' first row's #K4.
+                VAT.DataZap = CDate(Format(CDate(Mid(CType(Selected_rows(0), DataRow)("#K4").ToString, 1, 10)), "yyyy-MM-01")).AddMonths(1).AddDays(-1)
+                VAT.DataOpe = CDate(Format(CDate(Mid(CType(Selected_rows(0), DataRow)("#K4").ToString, 1, 10)), "yyyy-MM-01")).AddMonths(1).AddDays(-1)
+                VAT.DataWys = CDate(Format(CDate(Mid(CType(Selected_rows(0), DataRow)("#K4").ToString, 1, 10)), "yyyy-MM-01")).AddMonths(1).AddDays(-1)
 
                 VAT.FormaPlatnosci = JK_OPT_Sesja.CreateObject("CDN.FormyPlatnosci").Item("FPl_Nazwa='przelew'")
 
 
                 Dim Element As VATElement
                 Element = VAT.Elementy.AddNew
-                ' _vat_rate is a fraction, so 0.23 becomes 23. An empty cell gives 0.
-                Element.Stawka = CDbl(IIf(CStr(CType(Selected_rows(0), DataRow)("_vat_rate") & "").ToString.Replace(".", ",").Trim = "", 0, CStr(CType(Selected_rows(0), DataRow)("_vat_rate") & "").ToString.Replace(".", ",").Trim)) * 100
+                ' The rate is worked out from the first row's net and gross, as in Dodaj_Vat.
+                Element.Stawka = CInt(Math.Round((((CDbl(CStr(CType(Selected_rows(0), DataRow)("#K7") & "").ToString.Replace(".", ",").Trim) - CDbl(CStr(CType(Selected_rows(0), DataRow)("#K6") & "").ToString.Replace(".", ",").Trim)) * 100) / CDbl(CStr(CType(Selected_rows(0), DataRow)("#K6") & "").ToString.Replace(".", ",").Trim)), 0, MidpointRounding.AwayFromZero))
                 Element.Odliczenia = 1
                 Element.RodzajZakupu = 4
                 ' The totals over every selected row go into this single line.

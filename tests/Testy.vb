@@ -52,4 +52,20 @@ Public Class Testy
         Assert.Equal({#3/6/2024#, #3/20/2024#}, {Faktura.DataZap, Faktura.Termin})
         Assert.Equal({23.0, 10.0, 2.3}, Faktura.Elementy.SelectMany(Function(e) {e.Stawka, Math.Round(e.Netto, 2), Math.Round(e.VAT, 2)}))
     End Sub
+
+    <Fact>
+    Public Sub Paragony_w_jednym_zapisie_przy_grupowaniu()
+        Przenies("3982597916;Firma D;FV/3/04/24;10-kwi-24;;100,00;123,00;24-kwi-24" & vbLf &
+                 ";Jan Kowalski;PA/1/04/24;11-kwi-24;;10,00;12,30;11-kwi-24" & vbLf &
+                 ";Jan Kowalski;PA/1/04/24;11-kwi-24;;20,00;24,60;11-kwi-24" & vbLf &
+                 ";Anna Nowak;PA/2/04/24;12-kwi-24;;30,00;36,90;12-kwi-24", True)
+
+        Assert.Equal("3982597916", Zapis("FV/3/04/24").NipE)
+        Assert.DoesNotContain(CDNBase.Zbiory("CDN.RejestryVat").Cast(Of CDNRVAT.VAT), Function(v) v.Dokument.StartsWith("PA/"))
+        Dim Paragony As CDNRVAT.VAT = Zapis("Paragony z 2024-04")
+        Assert.Equal({"!NIEOKREŚLONY!", "Paragony z 2024-04"}, {Paragony.Podmiot.Akronim, Paragony.Podmiot.Nazwa1})
+        Assert.Equal({#4/30/2024#, #4/30/2024#, #4/30/2024#}, {Paragony.DataZap, Paragony.DataOpe, Paragony.DataWys})
+        Dim Element As CDNRVAT.VATElement = Assert.Single(Paragony.Elementy)
+        Assert.Equal({23.0, 60.0, 13.8}, {Element.Stawka, Math.Round(Element.Netto, 2), Math.Round(Element.VAT, 2)})
+    End Sub
 End Class
