@@ -26,7 +26,8 @@ Public Class Form1
                 While Czytnik.Read()
                     Dim Wiersz As DataRow = _DataTable.NewRow
                     For i As Integer = 0 To Czytnik.FieldCount - 1
-                        If CStr(Czytnik.GetValue(i) & "") <> "" Then Wiersz(i) = Czytnik.GetValue(i).ToString
+                        Dim Wartosc As Object = Czytnik.GetValue(i)
+                        If CStr(Wartosc & "") <> "" Then Wiersz(i) = Wartosc.ToString
                     Next
                     _DataTable.Rows.Add(Wiersz)
                 End While
