@@ -42,10 +42,9 @@ Module Module_OPT1
     End Sub
 
     ''' <summary>
-    ''' licznik is taken ByVal, so the count made here is not passed back and Dodaj_VatPA numbers
-    ''' its rows from 1 again.
+    ''' licznik is taken ByRef, so Dodaj_VatPA numbers its rows on from the count made here.
     ''' </summary>
-    Public Sub Dodaj_Vat(ByVal licznik As Integer)
+    Public Sub Dodaj_Vat(ByRef licznik As Integer)
         If _DataTable.Rows.Count > 0 Then
             ' Progress shows "n z total" against the whole table, even when the filter below
             ' selects fewer rows.

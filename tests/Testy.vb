@@ -65,11 +65,12 @@ Public Class Testy
 
     <Fact>
     Public Sub Paragony_w_jednym_zapisie_przy_grupowaniu()
-        Przenies("3982597916;Firma D;FV/3/04/24;10-kwi-24;;100,00;123,00;24-kwi-24" & vbLf &
+        Dim Postep As String = Przenies("3982597916;Firma D;FV/3/04/24;10-kwi-24;;100,00;123,00;24-kwi-24" & vbLf &
                  ";Jan Kowalski;PA/1/04/24;11-kwi-24;;10,00;12,30;11-kwi-24" & vbLf &
                  ";Jan Kowalski;PA/1/04/24;11-kwi-24;;20,00;24,60;11-kwi-24" & vbLf &
                  ";Anna Nowak;PA/2/04/24;12-kwi-24;;30,00;36,90;12-kwi-24", True)
 
+        Assert.Contains("(4 z 4 ) Generuję zapisy VAT dla kontrahenta: Anna Nowak", Postep)
         Assert.Equal("3982597916", Zapis("FV/3/04/24").NipE)
         Assert.DoesNotContain(CDNBase.Zbiory("CDN.RejestryVat").Cast(Of CDNRVAT.VAT), Function(v) v.Dokument.StartsWith("PA/"))
         Dim Paragony As CDNRVAT.VAT = Zapis("Paragony z 2024-04")
