@@ -62,7 +62,7 @@ Module Module_OPT1
             Form1.TSL_Status.TextAlign = ContentAlignment.MiddleLeft
             Form1.TSL_Status.Font = New Font(Form1.TSL_Status.Font.SystemFontName, 8, FontStyle.Regular)
 
-            Dim izapytaj_status_oplata As String = ""
+            Dim ostatni_dokument As String = ""
             Dim wartosc_vat As Double = 0
             Dim wartosc_netto As Double = 0
 
@@ -73,12 +73,12 @@ Module Module_OPT1
 
                 Try
                     ' KONTRAHENT
-                    If izapytaj_status_oplata <> CStr(xRow("#K3") & "").ToString.Trim Then
+                    If ostatni_dokument <> CStr(xRow("#K3") & "").ToString.Trim Then
 
                         ' Reaching a new document number closes the previous record. It is saved
                         ' only if SprawdzDuplikatVATEx reports no duplicates; otherwise the new
                         ' session created below replaces it and it is never saved.
-                        If izapytaj_status_oplata <> "" Then
+                        If ostatni_dokument <> "" Then
                             Dim dos As String = ""
                             Try
                                 ' SPRAWDZANIE !
@@ -97,7 +97,7 @@ Module Module_OPT1
                         Form1.TSL_Status.Text = "(" & licznik & " z " & ILoscPozycji & " ) Generuję zapisy VAT dla kontrahenta: " & vbNewLine & IIf(CStr(JK_Bibliotekax_4.JK_Null(xRow("#K1"), "")).ToString.Trim = "", "Paragon", JK_Bibliotekax_4.JK_Null(xRow("#K1"), ""))
                         My.Application.DoEvents()
 
-                        izapytaj_status_oplata = CStr(JK_Bibliotekax_4.JK_Null(xRow("#K3"), "")).ToString.Trim
+                        ostatni_dokument = CStr(JK_Bibliotekax_4.JK_Null(xRow("#K3"), "")).ToString.Trim
 
                         ' *********************************************************************
                         ' Nowy rejestr !!! i ustawienie kontekstu na nowy (pusty) rejestr
@@ -155,10 +155,10 @@ Module Module_OPT1
                             ' Without a tax number the record uses PodID 1 and the #K2 name split
                             ' into three 50-character parts. Anything past 150 characters is cut.
                             VAT.PodID = 1
-                            Dim naza As String = (xRow("#K2") & "").ToString.Trim
-                            VAT.Nazwa1 = Mid(naza.Trim, 1, 50)
-                            VAT.Nazwa2 = Mid(naza.Trim, 51, 50)
-                            VAT.Nazwa3 = Mid(naza.Trim, 101, 50)
+                            Dim nazwa As String = (xRow("#K2") & "").ToString.Trim
+                            VAT.Nazwa1 = Mid(nazwa.Trim, 1, 50)
+                            VAT.Nazwa2 = Mid(nazwa.Trim, 51, 50)
+                            VAT.Nazwa3 = Mid(nazwa.Trim, 101, 50)
                             VAT.Finalny = 1
                         End If
 
