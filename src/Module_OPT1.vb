@@ -73,7 +73,7 @@ Module Module_OPT1
 
                 Try
                     ' KONTRAHENT
-                    If ostatni_dokument <> CStr(xRow("#K3") & "").ToString.Trim Then
+                    If ostatni_dokument <> CStr(xRow("#K3") & "").Trim Then
 
                         ' Reaching a new document number closes the previous record. It is saved
                         ' only if SprawdzDuplikatVATEx reports no duplicates; otherwise the new
@@ -93,11 +93,11 @@ Module Module_OPT1
                             End Try
                         End If
 
-                        Call JK_Bibliotekax_4.Form_Status_Dodaj_Opis("(" & licznik & " z " & ILoscPozycji & " ) Generuję zapisy VAT dla kontrahenta: " & IIf(CStr(JK_Bibliotekax_4.JK_Null(xRow("#K1"), "")).ToString.Trim = "", "Paragon", JK_Bibliotekax_4.JK_Null(xRow("#K1"), "")), False)
-                        Form1.TSL_Status.Text = "(" & licznik & " z " & ILoscPozycji & " ) Generuję zapisy VAT dla kontrahenta: " & vbNewLine & IIf(CStr(JK_Bibliotekax_4.JK_Null(xRow("#K1"), "")).ToString.Trim = "", "Paragon", JK_Bibliotekax_4.JK_Null(xRow("#K1"), ""))
+                        Call JK_Bibliotekax_4.Form_Status_Dodaj_Opis("(" & licznik & " z " & ILoscPozycji & " ) Generuję zapisy VAT dla kontrahenta: " & IIf(CStr(JK_Bibliotekax_4.JK_Null(xRow("#K1"), "")).Trim = "", "Paragon", JK_Bibliotekax_4.JK_Null(xRow("#K1"), "")), False)
+                        Form1.TSL_Status.Text = "(" & licznik & " z " & ILoscPozycji & " ) Generuję zapisy VAT dla kontrahenta: " & vbNewLine & IIf(CStr(JK_Bibliotekax_4.JK_Null(xRow("#K1"), "")).Trim = "", "Paragon", JK_Bibliotekax_4.JK_Null(xRow("#K1"), ""))
                         My.Application.DoEvents()
 
-                        ostatni_dokument = CStr(JK_Bibliotekax_4.JK_Null(xRow("#K3"), "")).ToString.Trim
+                        ostatni_dokument = CStr(JK_Bibliotekax_4.JK_Null(xRow("#K3"), "")).Trim
 
                         ' *********************************************************************
                         ' Nowy rejestr !!! i ustawienie kontekstu na nowy (pusty) rejestr
@@ -105,8 +105,8 @@ Module Module_OPT1
                         ' *********************************************************************
 
                         Dim _Knt As Kontrahent
-                        If CStr(JK_Bibliotekax_4.JK_Null(xRow("#K1"), "")).ToString.Trim <> "" Then
-                            Dim NIP As String = CStr(JK_Bibliotekax_4.JK_Null(xRow("#K1"), "")).ToString.Replace(" ", "").Replace("-", "").Trim
+                        If CStr(JK_Bibliotekax_4.JK_Null(xRow("#K1"), "")).Trim <> "" Then
+                            Dim NIP As String = CStr(JK_Bibliotekax_4.JK_Null(xRow("#K1"), "")).Replace(" ", "").Replace("-", "").Trim
                             ' When JK_NIP_oddaj_Kraj returns anything, the first two characters
                             ' are dropped for the lookup. "XX123-456" gives NIP "XX123456" and
                             ' lookup key "123456".
@@ -120,12 +120,12 @@ Module Module_OPT1
                                 ' Quotes are doubled for the filter. Any failure here, not only
                                 ' "not found", falls through to adding a new contractor, and that
                                 ' contractor gets the full NIP including its first two characters.
-                                _Knt = CType(JK_OPT_Sesja.CreateObject("CDN.Kontrahenci").Item("Knt_Nip='" & IIf(CStr(JK_Bibliotekax_4.JK_Null(xRow("#K1"), "")).ToString.Trim = "", "Paragon", NIP1).ToString.Replace(" ", "").Replace("-", "").Trim.Replace("'", "''") & "'"), Kontrahent)
+                                _Knt = CType(JK_OPT_Sesja.CreateObject("CDN.Kontrahenci").Item("Knt_Nip='" & IIf(CStr(JK_Bibliotekax_4.JK_Null(xRow("#K1"), "")).Trim = "", "Paragon", NIP1).ToString.Replace(" ", "").Replace("-", "").Trim.Replace("'", "''") & "'"), Kontrahent)
                             Catch ex As Exception
-                                _Knt = Dodaj_KNT(xRow, False, (Not Form1.pom_TYP_PLIKU = "CSV"), "", NIP, CStr(xRow("#K2") & "").ToString, "", "", "")
+                                _Knt = Dodaj_KNT(xRow, False, (Not Form1.pom_TYP_PLIKU = "CSV"), "", NIP, CStr(xRow("#K2") & ""), "", "", "")
                             End Try
                         Else
-                            Call JK_Bibliotekax_4.Form_Status_Dodaj_Opis("#PBłąd dodawania kontrahenta (brak NIP-u): " & CStr(xRow("#K2") & "").ToString.Trim & "|" & "Użyję kontrahenta: !NIEOKREŚLONY!", False)
+                            Call JK_Bibliotekax_4.Form_Status_Dodaj_Opis("#PBłąd dodawania kontrahenta (brak NIP-u): " & CStr(xRow("#K2") & "").Trim & "|" & "Użyję kontrahenta: !NIEOKREŚLONY!", False)
                         End If
 
                         VAT = CType(JK_OPT_Sesja.CreateObject("CDN.RejestryVat").AddNew, VAT)
@@ -147,7 +147,7 @@ Module Module_OPT1
                         VAT.DataOpe = CDate(Format(CDate(dataS), "yyyy-MM-dd"))
                         VAT.DataWys = CDate(Format(CDate(dataS), "yyyy-MM-dd"))
 
-                        If CStr(JK_Bibliotekax_4.JK_Null(xRow("#K1"), "")).ToString.Trim <> "" Then
+                        If CStr(JK_Bibliotekax_4.JK_Null(xRow("#K1"), "")).Trim <> "" Then
 
                             VAT.Podmiot = _Knt
                             VAT.NipE = _Knt.NipE
@@ -174,7 +174,7 @@ Module Module_OPT1
                     End If
                     '#######################################################################
 
-                    If CDbl(CStr(xRow("#K6") & "").ToString.Replace(".", ",").Trim) <> 0 Then
+                    If CDbl(CStr(xRow("#K6") & "").Replace(".", ",").Trim) <> 0 Then
 
                         Dim Element As VATElement
                         Element = VAT.Elementy.AddNew
@@ -182,11 +182,11 @@ Module Module_OPT1
                         ' #K7 is the gross amount, so the rate is the VAT as a share of net,
                         ' rounded half away from zero. Net 81.30 and gross 100.00 give 18.70 * 100
                         ' / 81.30 = 23.
-                        Element.Stawka = CInt(Math.Round((((CDbl(CStr(xRow("#K7") & "").ToString.Replace(".", ",").Trim) - CDbl(CStr(xRow("#K6") & "").ToString.Replace(".", ",").Trim)) * 100) / CDbl(CStr(xRow("#K6") & "").ToString.Replace(".", ",").Trim)), 0, MidpointRounding.AwayFromZero))
+                        Element.Stawka = CInt(Math.Round((((CDbl(CStr(xRow("#K7") & "").Replace(".", ",").Trim) - CDbl(CStr(xRow("#K6") & "").Replace(".", ",").Trim)) * 100) / CDbl(CStr(xRow("#K6") & "").Replace(".", ",").Trim)), 0, MidpointRounding.AwayFromZero))
                         Element.Odliczenia = 1
                         Element.RodzajZakupu = 1
-                        Element.Netto = CDbl(CStr(xRow("#K6") & "").ToString.Replace(".", ",").Trim)
-                        Element.VAT = CDbl(CStr(xRow("#K7") & "").ToString.Replace(".", ",").Trim) - CDbl(CStr(xRow("#K6") & "").ToString.Replace(".", ",").Trim)
+                        Element.Netto = CDbl(CStr(xRow("#K6") & "").Replace(".", ",").Trim)
+                        Element.VAT = CDbl(CStr(xRow("#K7") & "").Replace(".", ",").Trim) - CDbl(CStr(xRow("#K6") & "").Replace(".", ",").Trim)
 
                     End If
                 Catch ex As Exception
@@ -242,14 +242,14 @@ Module Module_OPT1
             For Each xRow As DataRow In Selected_rows
                 licznik += 1
 
-                Call JK_Bibliotekax_4.Form_Status_Dodaj_Opis("(" & licznik & " z " & ILoscPozycji & " ) Generuję zapisy VAT dla kontrahenta: " & IIf(CStr(JK_Bibliotekax_4.JK_Null(xRow("#K2"), "")).ToString.Trim = "", "Paragon", JK_Bibliotekax_4.JK_Null(xRow("#K2"), "")), False)
-                Form1.TSL_Status.Text = "(" & licznik & " z " & ILoscPozycji & " ) Generuję zapisy VAT dla kontrahenta: " & IIf(CStr(JK_Bibliotekax_4.JK_Null(xRow("#K2"), "")).ToString.Trim = "", "Paragon", JK_Bibliotekax_4.JK_Null(xRow("#K2"), ""))
+                Call JK_Bibliotekax_4.Form_Status_Dodaj_Opis("(" & licznik & " z " & ILoscPozycji & " ) Generuję zapisy VAT dla kontrahenta: " & IIf(CStr(JK_Bibliotekax_4.JK_Null(xRow("#K2"), "")).Trim = "", "Paragon", JK_Bibliotekax_4.JK_Null(xRow("#K2"), "")), False)
+                Form1.TSL_Status.Text = "(" & licznik & " z " & ILoscPozycji & " ) Generuję zapisy VAT dla kontrahenta: " & IIf(CStr(JK_Bibliotekax_4.JK_Null(xRow("#K2"), "")).Trim = "", "Paragon", JK_Bibliotekax_4.JK_Null(xRow("#K2"), ""))
                 My.Application.DoEvents()
 
                 ' Empty amount cells count as 0. Other text goes through the same comma-separator
                 ' parsing as the invoice amounts.
-                pom_kwota_net += CDbl(IIf(CStr(xRow("#K6") & "").ToString.Replace(".", ",").Trim = "", 0, CStr(xRow("#K6") & "").ToString.Replace(".", ",").Trim))
-                pom_kwota_vat += CDbl(IIf(CStr(xRow("#K7") & "").ToString.Replace(".", ",").Trim = "", 0, CStr(xRow("#K7") & "").ToString.Replace(".", ",").Trim)) - CDbl(IIf(CStr(xRow("#K6") & "").ToString.Replace(".", ",").Trim = "", 0, CStr(xRow("#K6") & "").ToString.Replace(".", ",").Trim))
+                pom_kwota_net += CDbl(IIf(CStr(xRow("#K6") & "").Replace(".", ",").Trim = "", 0, CStr(xRow("#K6") & "").Replace(".", ",").Trim))
+                pom_kwota_vat += CDbl(IIf(CStr(xRow("#K7") & "").Replace(".", ",").Trim = "", 0, CStr(xRow("#K7") & "").Replace(".", ",").Trim)) - CDbl(IIf(CStr(xRow("#K6") & "").Replace(".", ",").Trim = "", 0, CStr(xRow("#K6") & "").Replace(".", ",").Trim))
 
             Next
 
@@ -269,16 +269,16 @@ Module Module_OPT1
                 ' selected rows are therefore assumed to share one month and one rate. With no
                 ' rows selected this throws, and the error is only logged.
                 _Knt = CType(Dodaj_KNT(Nothing, False, (Not Form1.pom_TYP_PLIKU = "CSV"), "", "",
-                    CStr(IIf(CStr(CType(Selected_rows(0), DataRow)("#K2") & "").ToString.Trim = "",
+                    CStr(IIf(CStr(Selected_rows(0)("#K2") & "").Trim = "",
                              "",
-                             CStr(CType(Selected_rows(0), DataRow)("#K2") & "").ToString())),
+                             CStr(Selected_rows(0)("#K2") & ""))),
                       "",
                       "",
                         ""), Kontrahent)
                 ' Taking the start of the month, adding one month and subtracting one day gives
                 ' the month's last day. The label keeps only year and month, so any day yields its
                 ' own month.
-                _Knt.Nazwa1 = "Paragony z " & Format(CDate(Format(CDate(CType(Selected_rows(0), DataRow)("#K4")), "yyyy-MM-01")).AddMonths(1).AddDays(-1), "yyyy-MM")
+                _Knt.Nazwa1 = "Paragony z " & Format(CDate(Format(CDate(Selected_rows(0)("#K4")), "yyyy-MM-01")).AddMonths(1).AddDays(-1), "yyyy-MM")
                 _Knt.Nazwa2 = ""
                 _Knt.Nazwa3 = ""
                 _Knt.Adres2 = ""
@@ -287,15 +287,15 @@ Module Module_OPT1
 
                 VAT.NipE = _Knt.NipE
 
-                VAT.Dokument = "Paragony z " & Format(CDate(Format(CDate(CType(Selected_rows(0), DataRow)("#K4")), "yyyy-MM-01")).AddMonths(1).AddDays(-1), "yyyy-MM")
+                VAT.Dokument = "Paragony z " & Format(CDate(Format(CDate(Selected_rows(0)("#K4")), "yyyy-MM-01")).AddMonths(1).AddDays(-1), "yyyy-MM")
                 VAT.JPK_FA = 1 ' Faktura krajowa
                 VAT.Typ = 2 ' Sprzedaży
                 VAT.Rejestr = "SPRZEDAŻ"
                 ' Booking, operation and issue dates all fall on the last day of the month of the
                 ' first row's #K4.
-                VAT.DataZap = CDate(Format(CDate(Mid(CType(Selected_rows(0), DataRow)("#K4").ToString, 1, 10)), "yyyy-MM-01")).AddMonths(1).AddDays(-1)
-                VAT.DataOpe = CDate(Format(CDate(Mid(CType(Selected_rows(0), DataRow)("#K4").ToString, 1, 10)), "yyyy-MM-01")).AddMonths(1).AddDays(-1)
-                VAT.DataWys = CDate(Format(CDate(Mid(CType(Selected_rows(0), DataRow)("#K4").ToString, 1, 10)), "yyyy-MM-01")).AddMonths(1).AddDays(-1)
+                VAT.DataZap = CDate(Format(CDate(Mid(Selected_rows(0)("#K4").ToString, 1, 10)), "yyyy-MM-01")).AddMonths(1).AddDays(-1)
+                VAT.DataOpe = CDate(Format(CDate(Mid(Selected_rows(0)("#K4").ToString, 1, 10)), "yyyy-MM-01")).AddMonths(1).AddDays(-1)
+                VAT.DataWys = CDate(Format(CDate(Mid(Selected_rows(0)("#K4").ToString, 1, 10)), "yyyy-MM-01")).AddMonths(1).AddDays(-1)
 
                 VAT.FormaPlatnosci = JK_OPT_Sesja.CreateObject("CDN.FormyPlatnosci").Item("FPl_Nazwa='przelew'")
 
@@ -303,12 +303,12 @@ Module Module_OPT1
                 Dim Element As VATElement
                 Element = VAT.Elementy.AddNew
                 ' The rate is worked out from the first row's net and gross, as in Dodaj_Vat.
-                Element.Stawka = CInt(Math.Round((((CDbl(CStr(CType(Selected_rows(0), DataRow)("#K7") & "").ToString.Replace(".", ",").Trim) - CDbl(CStr(CType(Selected_rows(0), DataRow)("#K6") & "").ToString.Replace(".", ",").Trim)) * 100) / CDbl(CStr(CType(Selected_rows(0), DataRow)("#K6") & "").ToString.Replace(".", ",").Trim)), 0, MidpointRounding.AwayFromZero))
+                Element.Stawka = CInt(Math.Round((((CDbl(CStr(Selected_rows(0)("#K7") & "").Replace(".", ",").Trim) - CDbl(CStr(Selected_rows(0)("#K6") & "").Replace(".", ",").Trim)) * 100) / CDbl(CStr(Selected_rows(0)("#K6") & "").Replace(".", ",").Trim)), 0, MidpointRounding.AwayFromZero))
                 Element.Odliczenia = 1
                 Element.RodzajZakupu = 4
                 ' The totals over every selected row go into this single line.
-                Element.Netto = CDbl(pom_kwota_net)
-                Element.VAT = CDbl(pom_kwota_vat)
+                Element.Netto = pom_kwota_net
+                Element.VAT = pom_kwota_vat
 
                 JK_OPT_Sesja.Save()
             Catch ex As Exception
