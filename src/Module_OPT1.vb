@@ -63,8 +63,6 @@ Module Module_OPT1
             Form1.TSL_Status.Font = New Font(Form1.TSL_Status.Font.SystemFontName, 8, FontStyle.Regular)
 
             Dim ostatni_dokument As String = ""
-            Dim wartosc_vat As Double = 0
-            Dim wartosc_netto As Double = 0
 
 
             Dim VAT As VAT
