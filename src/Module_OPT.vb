@@ -160,8 +160,6 @@ Public Module Module_OPT
         kontrahent.Nazwa1 = Mid(_Nazwa.Trim, 1, 50)
         kontrahent.Nazwa2 = Mid(_Nazwa.Trim, 51, 50)
         kontrahent.Nazwa3 = Mid(_Nazwa.Trim, 101, 50)
-        If _NIP.Trim <> "" Then
-        End If
         kontrahent.Finalny = 1
         If _czy_Dodatkowe = True Then
             ' The first 40 characters go to Ulica and characters 41–120 go to Dodatkowe.
@@ -180,7 +178,7 @@ Public Module Module_OPT
     ''' check, or when creating the record throws.
     ''' </summary>
     Public Function Dodaj_KNT(pom_tab_TraNag_row1 As DataRow, _czy_Nieokreslony As Boolean, _czy_Dodatkowe As Boolean, _Dodatkowe As String, _NIP As String, _Nazwa As String, _KodPocztowy As String, _Miasto As String, _Ulica As String)
-        Dim kontrahent As CDNHeal.Kontrahent = Type.GetType("CDNHeal.Kontrahent")
+        Dim kontrahent As CDNHeal.Kontrahent
         If _czy_Nieokreslony = True Then
             Form_Status_Dodaj_Opis("#PUżyję kontrahenta: !NIEOKREŚLONY!", False)
             kontrahent = Uzyj_KNT_Nieokreslony(pom_tab_TraNag_row1, _czy_Dodatkowe, _Dodatkowe, _NIP, _Nazwa, _KodPocztowy, _Miasto, _Ulica)
